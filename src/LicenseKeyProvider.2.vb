@@ -294,4 +294,101 @@ Partial Friend Class LicenseKeyProvider
         End Using
         Return m_btFile
     End Function
+    ''' <summary>
+    ''' Each group of the cached code, in the order BuildFingerprint builds them (af, b, e, o, ae,
+    ''' ag), decides its flag: a group of zeros turns the flag off, any other turns it on.
+    ''' </summary>
+    Friend Shared Sub ApplyCachedKey(ByVal cachedKey As String, ByRef b As Boolean, ByRef e As Boolean, ByRef o As Boolean, ByRef ae As Boolean, ByRef af As Boolean, ByRef ag As Boolean)
+        af = cachedKey.Substring(0, 4) <> "0000"
+        b = cachedKey.Substring(5, 4) <> "0000"
+        e = cachedKey.Substring(10, 4) <> "0000"
+        o = cachedKey.Substring(15, 4) <> "0000"
+        ae = cachedKey.Substring(20, 4) <> "0000"
+        ag = cachedKey.Substring(25, 4) <> "0000"
+    End Sub
+    Friend Shared Function GetFingerprintSourceA() As String
+        Return Environment.MachineName
+    End Function
+    Friend Shared Function GetFingerprintSourceB() As String
+        Return Environment.ProcessorCount.ToString()
+    End Function
+    Friend Shared Function GetFingerprintSourceC() As String
+        Return Environment.OSVersion.VersionString
+    End Function
+    ''' <summary>
+    ''' The size of the volume that holds the framework. Throws when the volume can't be read.
+    ''' </summary>
+    Friend Shared Function GetFingerprintSourceD() As String
+        Return New DriveInfo(Path.GetPathRoot(GetType(Object).Assembly.Location)).TotalSize.ToString()
+    End Function
+    Friend Shared Function GetFingerprintSourceE() As String
+        Return Environment.UserDomainName
+    End Function
+    Friend Shared Function GetFingerprintSourceF() As String
+        Return Environment.Is64BitOperatingSystem.ToString()
+    End Function
+    ''' <summary>
+    ''' The system's machine id. Throws where the system keeps none.
+    ''' </summary>
+    Friend Shared Function GetFallbackMachineId() As String
+        Return File.ReadAllText("/etc/machine-id").Trim()
+    End Function
+    ''' <summary>
+    ''' The code under the alternate cached code's flags, when one is cached.
+    ''' </summary>
+    Friend Shared Function BuildAltFingerprint(ByVal b As Boolean, ByVal e As Boolean, ByVal o As Boolean, ByVal ae As Boolean, ByVal af As Boolean, ByVal ag As Boolean, ByVal ah As Boolean) As String
+        If ah AndAlso Not _cachedAltKey Is Nothing AndAlso _cachedAltKey.Length >= 29 Then
+            ApplyCachedKey(_cachedAltKey, b, e, o, ae, af, ag)
+        End If
+        Return BuildFingerprint(b, e, o, ae, af, ag, False)
+    End Function
+    ''' <summary>
+    ''' The code as built before cached codes: the flags alone choose the sources.
+    ''' </summary>
+    Friend Shared Function BuildLegacyFingerprint(ByVal b As Boolean, ByVal e As Boolean, ByVal o As Boolean, ByVal ae As Boolean, ByVal af As Boolean, ByVal ag As Boolean, ByVal ah As Boolean) As String
+        Return BuildFingerprint(b, e, o, ae, af, ag, False)
+    End Function
+    ''' <summary>
+    ''' This machine's code with every source on, whatever the loader's options.
+    ''' </summary>
+    Friend Shared Function GetMasterCode() As String
+        Return BuildFingerprint(True, True, True, True, True, True, False)
+    End Function
+    ''' <summary>
+    ''' An offline group passes when it is the group of this machine's fallback id.
+    ''' </summary>
+    Friend Shared Function IsOfflineSegmentValid(ByVal group As String) As Boolean
+        Try
+            Return group = BuildSegment(GetFallbackMachineId())
+        Catch
+            Return False
+        End Try
+    End Function
+    ''' <summary>
+    ''' A dialog group passes when it is the group of the user signed in on this machine.
+    ''' </summary>
+    Friend Shared Function IsDialogSegmentValid(ByVal group As String) As Boolean
+        Return group = BuildSegment(Environment.UserName)
+    End Function
+    ''' <summary>
+    ''' One group as BuildFingerprint makes it from a source: hash bytes 3 and 11.
+    ''' </summary>
+    Private Shared Function BuildSegment(ByVal source As String) As String
+        Dim m_btHash As Byte() = ResourceCrypto.ComputeHash(Encoding.Unicode.GetBytes(source))
+        Return m_btHash(3).ToString(ResourceCrypto.GetString(1758)) & m_btHash(11).ToString(ResourceCrypto.GetString(1758))
+    End Function
+    ''' <summary>
+    ''' Writes the licence packet as UTF-16 to fileName in folder and returns the bytes written.
+    ''' </summary>
+    Friend Shared Function DecodeNumericCode(ByVal content As String, ByVal folder As String, ByVal fileName As String) As UInteger
+        Dim m_btPacket() As Byte = Encoding.Unicode.GetBytes(content)
+        File.WriteAllBytes(Path.Combine(folder, fileName), m_btPacket)
+        Return CUInt(m_btPacket.Length)
+    End Function
+    ''' <summary>
+    ''' Reads back what DecodeNumericCode wrote. A missing file throws.
+    ''' </summary>
+    Friend Shared Function DecryptText(ByVal folder As String, ByVal fileName As String) As String
+        Return Encoding.Unicode.GetString(ReadAllBytesShared(Path.Combine(folder, fileName)))
+    End Function
 End Class

@@ -2,7 +2,7 @@ Partial Friend Class LicenseKeyProvider
     Inherits System.ComponentModel.LicenseProvider
 #Region "Classes"
     Partial Friend Class LicenseLocations
-        Friend Shared SettingKey01 As String = ResourceCrypto.CjVsLGIdS(3184)
+        Friend Shared SoftwareKeyPath As String = ResourceCrypto.CjVsLGIdS(3184)
         Friend Shared SettingKey02 As String = ResourceCrypto.CjVsLGIdS(3230)
         Friend Shared SettingKey03 As String = ResourceCrypto.CjVsLGIdS(3246)
         Friend Shared SettingKey04 As String = ResourceCrypto.CjVsLGIdS(3296)
@@ -68,7 +68,7 @@ Partial Friend Class LicenseKeyProvider
             Dim encrypted() As Byte = Convert.FromBase64String(data)
             Dim cipher As System.Security.Cryptography.SymmetricAlgorithm = ResourceCrypto.Fu0hXoi7j()
             cipher.Mode = System.Security.Cryptography.CipherMode.CBC
-            ' The key, IV and CBC mode must match those used by Encrypt, or FlushFinalBlock
+            ' The key, IV and CBC mode must match those used by EncryptToString, or FlushFinalBlock
             ' throws on the padding.
             Dim decryptor As System.Security.Cryptography.ICryptoTransform = cipher.CreateDecryptor(key, iv)
             Dim buffer As New System.IO.MemoryStream
@@ -164,7 +164,7 @@ Partial Friend Class LicenseKeyProvider
         ''' The key order here does not matter to TryDecrypt, which matches by name. Changing
         ''' the key strings or encoding makes existing records unreadable.
         ''' </summary>
-        Friend Function Encrypt(ByVal key() As Byte, ByVal iv() As Byte) As String
+        Friend Function EncryptToString(ByVal key() As Byte, ByVal iv() As Byte) As String
             Me._serializedData = ""
             ' The result has the form key|value|key|value. No key or string value may contain
             ' '|', or TryDecrypt's pairs shift out of step.
@@ -376,6 +376,26 @@ Partial Friend Class LicenseKeyProvider
             Return block
         End Function
 #End Region
+    End Class
+
+    ''' <summary>
+    ''' Holds the RSA key that checks a licence signature. The content is hashed with SHA-1 and
+    ''' checked against the signature; a signature made with another key gives False.
+    ''' </summary>
+    Friend Class LicenseKeySet
+        Private _rsa As System.Security.Cryptography.RSACryptoServiceProvider
+
+        Friend Sub New(ByVal keySize As Integer)
+            _rsa = New System.Security.Cryptography.RSACryptoServiceProvider(keySize)
+        End Sub
+
+        Friend Sub FromXmlString(ByVal xml As String)
+            _rsa.FromXmlString(xml)
+        End Sub
+
+        Friend Function VerifyHash(ByVal content() As Byte, ByVal signature() As Byte) As Boolean
+            Return _rsa.VerifyData(content, "SHA1", signature)
+        End Function
     End Class
 #End Region
 End Class

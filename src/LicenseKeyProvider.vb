@@ -18,6 +18,47 @@ Partial Friend Class LicenseKeyProvider
     ''' </summary>
     Friend Shared DefaultKeyName As String
     Friend Shared AltKeyName As String
+
+    ''' <summary>
+    ''' Sets the shared state once, before the provider's first use: the lock, the application
+    ''' name that prefixes the machine code, and the record key and IV (placeholders, like
+    ''' EncryptText's).
+    ''' </summary>
+    Shared Sub New()
+        LockObject = New Object
+        KeyPrefix = AppDomain.CurrentDomain.FriendlyName
+        CipherKey = New Byte(31) {}
+        CipherIv = New Byte(15) {}
+    End Sub
+
+    ''' <summary>
+    ''' The start: LicenseManager.Validate and IsValid call this for a component marked with
+    ''' LicenseProviderAttribute. The loader's key must pass ValidateLicense on this machine.
+    ''' </summary>
+    Public Overrides Function GetLicense(ByVal context As LicenseContext, ByVal type As Type, ByVal instance As Object, ByVal allowExceptions As Boolean) As License
+        Dim loader As New LicenseLoader
+        If ValidateLicense(0, loader, False, False, False, False, False, False) Then Return New KeyLicense(loader.Title)
+        If allowExceptions Then Throw New LicenseException(type, instance, "No valid licence key for " & type.FullName & " on this machine.")
+        Return Nothing
+    End Function
+
+    Friend Class KeyLicense
+        Inherits License
+        Private ReadOnly _key As String
+
+        Friend Sub New(ByVal key As String)
+            _key = key
+        End Sub
+
+        Public Overrides ReadOnly Property LicenseKey As String
+            Get
+                Return _key
+            End Get
+        End Property
+
+        Public Overrides Sub Dispose()
+        End Sub
+    End Class
     ''' <summary>
     ''' Checks loader.Title against the primary code, then the alternate, the legacy and the master
     ''' code, moving on when errors exceed the tolerance.
