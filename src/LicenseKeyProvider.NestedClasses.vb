@@ -66,7 +66,7 @@ Partial Friend Class LicenseKeyProvider
         ''' </summary>
         Friend Function TryDecrypt(ByVal data As String, ByVal key() As Byte, ByVal iv() As Byte) As Boolean
             Dim encrypted() As Byte = Convert.FromBase64String(data)
-            Dim cipher As System.Security.Cryptography.SymmetricAlgorithm = ResourceCrypto.Fu0hXoi7j()
+            Dim cipher As System.Security.Cryptography.SymmetricAlgorithm = ResourceCrypto.CreateSymmetricAlgorithm()
             cipher.Mode = System.Security.Cryptography.CipherMode.CBC
             ' The key, IV and CBC mode must match those used by EncryptToString, or FlushFinalBlock
             ' throws on the padding.
@@ -194,7 +194,7 @@ Partial Friend Class LicenseKeyProvider
             Me.AppendValue(Me.Notes)
             ' UTF-16, matched by TryDecrypt.
             Dim plain() As Byte = System.Text.Encoding.Unicode.GetBytes(Me._serializedData)
-            Dim cipher As System.Security.Cryptography.SymmetricAlgorithm = ResourceCrypto.Fu0hXoi7j()
+            Dim cipher As System.Security.Cryptography.SymmetricAlgorithm = ResourceCrypto.CreateSymmetricAlgorithm()
             cipher.Mode = System.Security.Cryptography.CipherMode.CBC
             Dim encryptor As System.Security.Cryptography.ICryptoTransform = cipher.CreateEncryptor(key, iv)
             Dim buffer As New System.IO.MemoryStream

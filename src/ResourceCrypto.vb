@@ -33,10 +33,6 @@ Friend NotInheritable Class ResourceCrypto
         Return Aes.Create()
     End Function
 
-    Friend Shared Function Fu0hXoi7j() As SymmetricAlgorithm
-        Return CreateSymmetricAlgorithm()
-    End Function
-
     Friend Shared Function GetAssemblyLocation(ByVal asm As Assembly) As String
         Return asm.Location
     End Function
