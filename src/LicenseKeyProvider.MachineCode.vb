@@ -229,14 +229,12 @@ Partial Friend Class LicenseKeyProvider
         Return AltKeyName
     End Function
     ''' <summary>
-    ''' Any failure returns 0, which cannot be told apart from a decoded 0. The arguments are
+    ''' Any failure returns 0, which cannot be told apart from an empty packet. The arguments are
     ''' passed on in a different order than this method takes them.
     ''' </summary>
-    Friend Shared Function TryGetNumericCode(ByVal prmSecretKey As String, ByVal prmDisc As String, ByVal prmXMLKey As String) As UInteger
+    Friend Shared Function TryWritePacketFile(ByVal prmFolder As String, ByVal prmFileName As String, ByVal prmPacket As String) As UInteger
         Try
-            Dim m_lHDNumber As UInteger = DecodeNumericCode(prmXMLKey, prmSecretKey, prmDisc)
-
-            Return m_lHDNumber
+            Return WritePacketFile(prmPacket, prmFolder, prmFileName)
         Catch
             Return 0
         End Try
@@ -244,11 +242,9 @@ Partial Friend Class LicenseKeyProvider
     ''' <summary>
     ''' Any failure returns an empty string.
     ''' </summary>
-    Friend Shared Function TryDecryptText(ByVal prmSecretKey As String, ByVal prmServerKey As String) As String
+    Friend Shared Function TryReadPacketFile(ByVal prmFolder As String, ByVal prmFileName As String) As String
         Try
-            Dim m_strAuthCode As String = DecryptText(prmSecretKey, prmServerKey)
-
-            Return m_strAuthCode
+            Return ReadPacketFile(prmFolder, prmFileName)
         Catch
             Return ""
         End Try
@@ -380,15 +376,15 @@ Partial Friend Class LicenseKeyProvider
     ''' <summary>
     ''' Writes the licence packet as UTF-16 to fileName in folder and returns the bytes written.
     ''' </summary>
-    Friend Shared Function DecodeNumericCode(ByVal content As String, ByVal folder As String, ByVal fileName As String) As UInteger
-        Dim m_btPacket() As Byte = Encoding.Unicode.GetBytes(content)
+    Friend Shared Function WritePacketFile(ByVal packet As String, ByVal folder As String, ByVal fileName As String) As UInteger
+        Dim m_btPacket() As Byte = Encoding.Unicode.GetBytes(packet)
         File.WriteAllBytes(Path.Combine(folder, fileName), m_btPacket)
         Return CUInt(m_btPacket.Length)
     End Function
     ''' <summary>
-    ''' Reads back what DecodeNumericCode wrote. A missing file throws.
+    ''' Reads back what WritePacketFile wrote. A missing file throws.
     ''' </summary>
-    Friend Shared Function DecryptText(ByVal folder As String, ByVal fileName As String) As String
+    Friend Shared Function ReadPacketFile(ByVal folder As String, ByVal fileName As String) As String
         Return Encoding.Unicode.GetString(ReadAllBytesShared(Path.Combine(folder, fileName)))
     End Function
 End Class

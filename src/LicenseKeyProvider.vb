@@ -326,7 +326,7 @@ Partial Friend Class LicenseKeyProvider
             If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString().Length > 0 Then
                 If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()) = True Then
                     Dim lcRead As LicenseData = New LicenseData
-                    Dim strLicense As String = TryDecryptText(Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName)
+                    Dim strLicense As String = TryReadPacketFile(Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName)
                     If (strLicense Is Nothing) = False AndAlso strLicense.Length > 0 Then
                         lcRead.TryDecrypt(strLicense, CipherKey, CipherIv)
                         If license Is Nothing Then license = lcRead
@@ -390,7 +390,7 @@ Partial Friend Class LicenseKeyProvider
                     Dim strmyLicense As String
                     Try
                         lcRead = New LicenseData
-                        strmyLicense = TryDecryptText(drives(0), productName)
+                        strmyLicense = TryReadPacketFile(drives(0), productName)
                         If (strmyLicense Is Nothing) = False AndAlso strmyLicense.Length > 0 Then
                             lcRead.TryDecrypt(strmyLicense, CipherKey, CipherIv)
                             If license Is Nothing Then license = lcRead
@@ -504,8 +504,8 @@ Partial Friend Class LicenseKeyProvider
             If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString().Length > 0 Then
                 If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()) = True Then
                     ' The program folder here is the same one LoadLicenseFromDisk reads through
-                    ' TryDecryptText.
-                    TryGetNumericCode(System.IO.Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName, license.EncryptToString(CipherKey, CipherIv))
+                    ' TryReadPacketFile.
+                    TryWritePacketFile(System.IO.Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName, license.EncryptToString(CipherKey, CipherIv))
                 End If
             End If
         Catch
@@ -566,7 +566,7 @@ Partial Friend Class LicenseKeyProvider
                 Dim drives() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
                 If (drives Is Nothing) = False AndAlso drives.Length > 0 Then
                     Try
-                        TryGetNumericCode(drives(0), productName, licensePacket)
+                        TryWritePacketFile(drives(0), productName, licensePacket)
                         ' Unlike the read scan, an exception here moves on to the next letter.
                         ' Only a successful write stops the search.
                         Exit For
