@@ -4,8 +4,8 @@ Partial Friend Class LicenseKeyProvider
     Partial Friend Class LicenseLocations
         Friend Shared SoftwareKeyPath As String = ResourceCrypto.CjVsLGIdS(3184)
         Friend Shared SettingKey02 As String = ResourceCrypto.CjVsLGIdS(3230)
-        Friend Shared SettingKey03 As String = ResourceCrypto.CjVsLGIdS(3246)
-        Friend Shared SettingKey04 As String = ResourceCrypto.CjVsLGIdS(3296)
+        Friend Shared FallbackSoftwareKeyPath As String = ResourceCrypto.CjVsLGIdS(3246)
+        Friend Shared SharedDataFolder As String = ResourceCrypto.CjVsLGIdS(3296)
         Friend Shared SettingKey05 As String = ResourceCrypto.CjVsLGIdS(3336)
         Friend Shared SettingKey06 As String = ResourceCrypto.CjVsLGIdS(3374)
         Friend Shared SettingKey07 As String = ResourceCrypto.CjVsLGIdS(3406)

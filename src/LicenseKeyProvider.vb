@@ -277,7 +277,7 @@ Partial Friend Class LicenseKeyProvider
 
 
             Dim strSoftwarePath As String = LicenseLocations.SoftwareKeyPath
-            Dim strSoftwarePath2 As String = LicenseLocations.SettingKey03
+            Dim strSoftwarePath2 As String = LicenseLocations.FallbackSoftwareKeyPath
 
             Dim strProductPath As String = keyName & ResourceCrypto.GetString(334)
 
@@ -419,7 +419,7 @@ Partial Friend Class LicenseKeyProvider
     Friend Shared Sub ReadLicenseFile(ByRef license As LicenseData, ByVal folder As String, ByVal keyName As String)
         Try
 
-            Dim strFolder As String = LicenseLocations.SettingKey04
+            Dim strFolder As String = LicenseLocations.SharedDataFolder
             If folder Is Nothing = False Then strFolder = folder
 
             ' The path is built by plain concatenation, so strFolder must bring its own
@@ -474,7 +474,7 @@ Partial Friend Class LicenseKeyProvider
         End If
 
         Try
-            ' Saves use SoftwareKeyPath only. SettingKey03 is only a read fallback.
+            ' Saves use SoftwareKeyPath only. FallbackSoftwareKeyPath is only a read fallback.
             Dim strSoftwarePath As String = LicenseLocations.SoftwareKeyPath
             ' This key is named after strProductName. ReadRegistryValue reads it under
             ' DefaultKeyName, so the two agree only when productName is empty or equals
@@ -546,9 +546,9 @@ Partial Friend Class LicenseKeyProvider
 
         Try
 
-            ' FileMode.Create truncates any existing file. This always writes under SettingKey04,
+            ' FileMode.Create truncates any existing file. This always writes under SharedDataFolder,
             ' with no folder override as ReadLicenseFile allows.
-            Dim objFile As FileStream = New FileStream(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & LicenseLocations.SettingKey04 & strProductName, FileMode.Create, FileAccess.ReadWrite)
+            Dim objFile As FileStream = New FileStream(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & LicenseLocations.SharedDataFolder & strProductName, FileMode.Create, FileAccess.ReadWrite)
             Dim by() As Byte = Encoding.Unicode.GetBytes(license.EncryptToString(CipherKey, CipherIv))
             objFile.Write(by, 0, by.Length)
             objFile.Close()

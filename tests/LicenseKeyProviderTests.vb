@@ -63,7 +63,7 @@ Public Class LicenseKeyProviderTests
     End Sub
 
     Private Shared Function SharedFile(ByVal name As String) As String
-        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & LicenseKeyProvider.LicenseLocations.SettingKey04 & name
+        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & LicenseKeyProvider.LicenseLocations.SharedDataFolder & name
     End Function
 
     Private Shared Function ProgramFile(ByVal name As String) As String
