@@ -340,17 +340,17 @@ Partial Friend Class LicenseKeyProvider
         Try
             ' An empty product name makes index 0 throw. The outer Catch then skips the Personal
             ' folder and every drive.
-            Dim checkAcct As Integer = System.Text.Encoding.UTF8.GetBytes(strProductName)(0)
+            Dim firstLetter As Integer = System.Text.Encoding.UTF8.GetBytes(strProductName)(0)
             ' And 255 changes nothing on a byte. Bytes above 26 keep their low 4 bits, so the
             ' start is 64..79. Example: "Z" is 90, 90 And 15 = 10, plus 64 gives 74.
-            checkAcct = checkAcct And 255
-            If checkAcct > 26 Then
-                checkAcct = checkAcct And 15
+            firstLetter = firstLetter And 255
+            If firstLetter > 26 Then
+                firstLetter = firstLetter And 15
             End If
-            checkAcct = checkAcct + 64
+            firstLetter = firstLetter + 64
 
             'This is the default directory that an Administrator will use
-            ScanDriveForLicense(Environment.GetFolderPath(Environment.SpecialFolder.Personal), strProductName, checkAcct, license)
+            ScanDriveForLicense(Environment.GetFolderPath(Environment.SpecialFolder.Personal), strProductName, firstLetter, license)
 
             Dim m_Drives() As System.IO.DriveInfo = System.IO.DriveInfo.GetDrives()
             Dim objDriveInfo As System.IO.DriveInfo
@@ -363,7 +363,7 @@ Partial Friend Class LicenseKeyProvider
                         ' that drive.
                         If objDriveInfo.DriveFormat = ResourceCrypto.GetString(346) Then
                             If objDriveInfo.DriveType.ToString().ToUpper() = ResourceCrypto.GetString(358) Then
-                                ScanDriveForLicense(objDriveInfo.Name, strProductName, checkAcct, license)
+                                ScanDriveForLicense(objDriveInfo.Name, strProductName, firstLetter, license)
                             End If
                         End If
                     End If
@@ -384,13 +384,13 @@ Partial Friend Class LicenseKeyProvider
                 ' try each letter once.
                 orderChar += CByte(1) : If orderChar > CByte(90) Then orderChar = CByte(65)
                 ' Only the first matching directory of the first matching letter is read.
-                Dim drives() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
-                If (drives Is Nothing) = False AndAlso drives.Length > 0 Then
+                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
+                If (folders Is Nothing) = False AndAlso folders.Length > 0 Then
                     Dim lcRead As LicenseData
                     Dim strmyLicense As String
                     Try
                         lcRead = New LicenseData
-                        strmyLicense = TryReadPacketFile(drives(0), productName)
+                        strmyLicense = TryReadPacketFile(folders(0), productName)
                         If (strmyLicense Is Nothing) = False AndAlso strmyLicense.Length > 0 Then
                             lcRead.TryDecrypt(strmyLicense, CipherKey, CipherIv)
                             If license Is Nothing Then license = lcRead
@@ -465,8 +465,8 @@ Partial Friend Class LicenseKeyProvider
                 objSubRoot = objRoot.OpenSubKey(strSoftwarePath & strProductPath, True)
 
                 If Not objSubRoot Is Nothing Then
-                    Dim strModuleName As String = license.EncryptToString(CipherKey, CipherIv)
-                    objSubRoot.SetValue(ResourceCrypto.GetString(340), strModuleName)
+                    Dim strLicensePacket As String = license.EncryptToString(CipherKey, CipherIv)
+                    objSubRoot.SetValue(ResourceCrypto.GetString(340), strLicensePacket)
                     objSubRoot.Close()
                 End If
             Catch
@@ -493,8 +493,8 @@ Partial Friend Class LicenseKeyProvider
             objSubRoot = objRoot.OpenSubKey(strSoftwarePath & strProductPath, True)
 
             If Not objSubRoot Is Nothing Then
-                Dim strModuleName As String = license.EncryptToString(CipherKey, CipherIv)
-                objSubRoot.SetValue(ResourceCrypto.GetString(340), strModuleName)
+                Dim strLicensePacket As String = license.EncryptToString(CipherKey, CipherIv)
+                objSubRoot.SetValue(ResourceCrypto.GetString(340), strLicensePacket)
                 objSubRoot.Close()
             End If
         Catch
@@ -514,16 +514,16 @@ Partial Friend Class LicenseKeyProvider
         Try
             ' This must stay identical to the derivation in LoadLicenseFromDisk, so saving and
             ' loading walk the same letter order.
-            Dim checkAcct As Integer = System.Text.Encoding.UTF8.GetBytes(strProductName)(0)
-            checkAcct = checkAcct And 255
-            If checkAcct > 26 Then
-                checkAcct = checkAcct And 15
+            Dim firstLetter As Integer = System.Text.Encoding.UTF8.GetBytes(strProductName)(0)
+            firstLetter = firstLetter And 255
+            If firstLetter > 26 Then
+                firstLetter = firstLetter And 15
             End If
-            checkAcct = checkAcct + 64
+            firstLetter = firstLetter + 64
 
-            Dim strModuleName As String = license.EncryptToString(CipherKey, CipherIv)
+            Dim strLicensePacket As String = license.EncryptToString(CipherKey, CipherIv)
             'This is the default directory that an Administrator will use
-            SaveToDriveFolder(Environment.GetFolderPath(Environment.SpecialFolder.Personal), strProductName, strModuleName, checkAcct)
+            SaveToDriveFolder(Environment.GetFolderPath(Environment.SpecialFolder.Personal), strProductName, strLicensePacket, firstLetter)
 
             Dim m_Drives() As System.IO.DriveInfo = System.IO.DriveInfo.GetDrives()
             Dim objDriveInfo As System.IO.DriveInfo
@@ -533,7 +533,7 @@ Partial Friend Class LicenseKeyProvider
                     If objDriveInfo.IsReady = True Then
                         If objDriveInfo.DriveFormat = ResourceCrypto.GetString(346) Then
                             If objDriveInfo.DriveType.ToString().ToUpper() = ResourceCrypto.GetString(358) Then
-                                SaveToDriveFolder(objDriveInfo.Name, strProductName, strModuleName, checkAcct)
+                                SaveToDriveFolder(objDriveInfo.Name, strProductName, strLicensePacket, firstLetter)
                             End If
                         End If
                     End If
@@ -563,10 +563,10 @@ Partial Friend Class LicenseKeyProvider
             Dim orderChar As Byte = CByte(firstLetter)
             For u As Integer = 0 To 25
                 orderChar += CByte(1) : If orderChar > CByte(90) Then orderChar = CByte(65)
-                Dim drives() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
-                If (drives Is Nothing) = False AndAlso drives.Length > 0 Then
+                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
+                If (folders Is Nothing) = False AndAlso folders.Length > 0 Then
                     Try
-                        TryWritePacketFile(drives(0), productName, licensePacket)
+                        TryWritePacketFile(folders(0), productName, licensePacket)
                         ' Unlike the read scan, an exception here moves on to the next letter.
                         ' Only a successful write stops the search.
                         Exit For
