@@ -323,10 +323,10 @@ Partial Friend Class LicenseKeyProvider
         If (productName Is Nothing) = False AndAlso productName.Length > 0 Then strProductName = productName
 
         Try
-            If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString().Length > 0 Then
-                If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()) = True Then
+            If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).Length > 0 Then
+                If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly)) = True Then
                     Dim lcRead As LicenseData = New LicenseData
-                    Dim strLicense As String = TryReadPacketFile(Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName)
+                    Dim strLicense As String = TryReadPacketFile(Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly)), strProductName)
                     If (strLicense Is Nothing) = False AndAlso strLicense.Length > 0 Then
                         lcRead.TryDecrypt(strLicense, CipherKey, CipherIv)
                         If license Is Nothing Then license = lcRead
@@ -384,7 +384,7 @@ Partial Friend Class LicenseKeyProvider
                 ' try each letter once.
                 orderChar += CByte(1) : If orderChar > CByte(90) Then orderChar = CByte(65)
                 ' Only the first matching directory of the first matching letter is read.
-                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
+                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {orderChar}) & ResourceCrypto.GetString(372))
                 If (folders Is Nothing) = False AndAlso folders.Length > 0 Then
                     Dim lcRead As LicenseData
                     Dim strmyLicense As String
@@ -501,11 +501,11 @@ Partial Friend Class LicenseKeyProvider
         End Try
 
         Try
-            If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString().Length > 0 Then
-                If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()) = True Then
+            If ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).Length > 0 Then
+                If System.IO.File.Exists(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly)) = True Then
                     ' The program folder here is the same one LoadLicenseFromDisk reads through
                     ' TryReadPacketFile.
-                    TryWritePacketFile(System.IO.Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly).ToString()), strProductName, license.EncryptToString(CipherKey, CipherIv))
+                    TryWritePacketFile(System.IO.Path.GetDirectoryName(ResourceCrypto.GetAssemblyLocation(ownerType.Assembly)), strProductName, license.EncryptToString(CipherKey, CipherIv))
                 End If
             End If
         Catch
@@ -563,7 +563,7 @@ Partial Friend Class LicenseKeyProvider
             Dim orderChar As Byte = CByte(firstLetter)
             For u As Integer = 0 To 25
                 orderChar += CByte(1) : If orderChar > CByte(90) Then orderChar = CByte(65)
-                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {CByte(orderChar)}) & ResourceCrypto.GetString(372))
+                Dim folders() As String = Directory.GetDirectories(location, Encoding.ASCII.GetString(New Byte() {orderChar}) & ResourceCrypto.GetString(372))
                 If (folders Is Nothing) = False AndAlso folders.Length > 0 Then
                     Try
                         TryWritePacketFile(folders(0), productName, licensePacket)
