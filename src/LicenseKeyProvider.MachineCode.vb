@@ -100,27 +100,19 @@ Partial Friend Class LicenseKeyProvider
     ''' and UpdateToken rely on that for a stable code.
     ''' </summary>
     Friend Shared Function EncryptText(ByVal prmStr As String) As String
-        Dim Key() As Byte
-        Dim IV() As Byte
-
         'Placeholder: set the 16-byte initialization vector here.
         Dim m_btIV(15) As Byte
         'Placeholder: set the 32-byte secret key here.
         Dim m_btKey(31) As Byte
 
-        'Set secret key.
-        Key = m_btKey
-        'Set initialization vector.
-        IV = m_btIV
-
-        Dim m_des As SymmetricAlgorithm = ResourceCrypto.CreateSymmetricAlgorithm()
+        Dim m_cipher As SymmetricAlgorithm = ResourceCrypto.CreateSymmetricAlgorithm()
         ' Only the mode is set here; padding stays at the algorithm's default.
-        m_des.Mode = CipherMode.CBC
+        m_cipher.Mode = CipherMode.CBC
 
         '
         ' Create an encryptor from this instance.
         '
-        Dim desencrypt As ICryptoTransform = m_des.CreateEncryptor(Key, IV)
+        Dim encryptor As ICryptoTransform = m_cipher.CreateEncryptor(m_btKey, m_btIV)
         '
         ' Get bytes of original data.
         '
@@ -129,7 +121,7 @@ Partial Friend Class LicenseKeyProvider
         Dim ms As New MemoryStream() 'the output stream
         'Create a CryptoStream using the MemoryStream 
         'and the passed key and initialization vector (IV).
-        Dim cs As New CryptoStream(ms, desencrypt, CryptoStreamMode.Write)
+        Dim cs As New CryptoStream(ms, encryptor, CryptoStreamMode.Write)
         'Write the byte array to the crypto stream.
         cs.Write(buffer, 0, buffer.Length)
         'Flush the data through the crypto stream into the memory stream
