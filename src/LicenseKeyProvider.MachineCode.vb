@@ -23,7 +23,7 @@ Partial Friend Class LicenseKeyProvider
             If ah Then
                 If Not _cachedKey Is Nothing Then
                     ' The cached key is applied only when it is at least 29 characters, the
-                    ' same minimum UpdateToken uses.
+                    ' same minimum UpdateAltKeyName uses.
                     If _cachedKey.Length >= 29 Then
                         ApplyCachedKey(_cachedKey, b, e, o, ae, af, ag)
                     End If
@@ -97,7 +97,7 @@ Partial Friend Class LicenseKeyProvider
     End Function
     ''' <summary>
     ''' Key and IV are the same on every call, so equal input gives equal output. GetMachineCode
-    ''' and UpdateToken rely on that for a stable code.
+    ''' and UpdateAltKeyName rely on that for a stable code.
     ''' </summary>
     Friend Shared Function EncryptText(ByVal prmStr As String) As String
         'Placeholder: set the 16-byte initialization vector here.
@@ -140,7 +140,7 @@ Partial Friend Class LicenseKeyProvider
     ''' </summary>
     Friend Shared Function GetMachineCode(ByVal prmAppName As Boolean) As String
         ' Called for its side effect on AltKeyName; the returned value is not used.
-        If prmAppName Then Call UpdateToken()
+        If prmAppName Then Call UpdateAltKeyName()
 
         Dim m_strAppPath As String = ResourceCrypto.GetString(1796)
         If prmAppName AndAlso KeyPrefix.Length > 0 Then
@@ -174,7 +174,7 @@ Partial Friend Class LicenseKeyProvider
     ''' and B are tried in order, and the first that does not throw wins. If all throw, the code
     ''' is built from an empty string plus suffix and prefix.
     ''' </summary>
-    Friend Shared Function UpdateToken() As String
+    Friend Shared Function UpdateAltKeyName() As String
         AltKeyName = ""
 
         If Not _cachedAltKey Is Nothing Then
