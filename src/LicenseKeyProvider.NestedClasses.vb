@@ -78,7 +78,7 @@ Partial Friend Class LicenseKeyProvider
             Dim plain() As Byte = buffer.ToArray()
             buffer.Close()
             cryptoStream.Close()
-            ' Decoded as UTF-16 to mirror Encoding.Unicode in Encrypt.
+            ' Decoded as UTF-16 to mirror Encoding.Unicode in EncryptToString.
             data = System.Text.Encoding.Unicode.GetString(plain, 0, plain.Length)
             Try
                 Dim parts() As String = data.Split("|"c)
